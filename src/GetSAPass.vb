@@ -4,6 +4,11 @@ Imports System.Data.SqlClient
 
 Partial Module GetSAPass
 
+  ' Signs in to Server as sa, on master, with the sa password from the application's settings.
+  Friend Function GetConn(ByVal Server As String, ByVal Timeout As Int32) As SqlConnection
+    Return SQLConnect(Server, "SQL", "master", "sa", My.Settings.SAPassword, Timeout)
+  End Function
+
   ' MULTIPLE COMMANDS/CONNECTIONS
   Private Function SQLConnect(ByVal Server As String, ByVal ConnectionType As String, Optional ByVal Database As String = "master",
                               Optional ByVal Username As String = "", Optional ByVal Password As String = "",

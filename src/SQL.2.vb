@@ -547,6 +547,63 @@ Partial Module SQL
 #End Region
 
 #Region "Encryption"
+
+    Friend Class RootObject
+        Public ObjectName As String
+    End Class
+
+    Friend Class EncryptedObject
+        Inherits RootObject
+    End Class
+
+    ''' <summary>
+    ''' Runs a catalogue query of Database over DBConnection and returns the names in its first
+    ''' column. Database is quoted as a name; Schema and Table go as parameters.
+    ''' </summary>
+    Private Function GetEncryptedObjectNames(Of T As {RootObject, New})(ByVal Database As String, ByVal Query As String, ByVal Schema As String, Optional ByVal Table As String = "") As List(Of T)
+        Dim Output As New List(Of T)
+        Dim Command As New SqlCommand(Query.Replace("[DB]", "[" & Database.Replace("]", "]]") & "]"), DBConnection)
+        Command.Parameters.AddWithValue("@Schema", Schema)
+        Command.Parameters.AddWithValue("@Table", Table)
+        Using Reader As SqlDataReader = Command.ExecuteReader()
+            While Reader.Read()
+                Output.Add(New T With {.ObjectName = GStr(Reader(0))})
+            End While
+        End Using
+        Return Output
+    End Function
+
+    Private Function GetEncryptedModules(ByVal Database As String, ByVal Types As String, ByVal Schema As String) As List(Of EncryptedObject)
+        Return GetEncryptedObjectNames(Of EncryptedObject)(Database, "SELECT o.name FROM [DB].sys.objects o INNER JOIN [DB].sys.sql_modules m ON m.object_id = o.object_id " &
+                                                                    "INNER JOIN [DB].sys.schemas s ON s.schema_id = o.schema_id WHERE m.definition IS NULL AND s.name = @Schema AND o.type IN (" & Types & ") ORDER BY o.name", Schema)
+    End Function
+
+    Friend Function GetEncryptedStoredProcedures(ByVal Database As String, ByVal Schema As String) As List(Of EncryptedObject)
+        Return GetEncryptedModules(Database, "'P'", Schema)
+    End Function
+
+    Friend Function GetEncryptedUDFs(ByVal Database As String, ByVal Schema As String) As List(Of EncryptedObject)
+        Return GetEncryptedModules(Database, "'FN', 'IF', 'TF'", Schema)
+    End Function
+
+    Friend Function GetEncryptedViews(ByVal Database As String, ByVal Schema As String) As List(Of EncryptedObject)
+        Return GetEncryptedModules(Database, "'V'", Schema)
+    End Function
+
+    Friend Function GetEncryptedTriggers(ByVal Database As String, ByVal Table As String, ByVal Schema As String) As List(Of EncryptedObject)
+        Return GetEncryptedObjectNames(Of EncryptedObject)(Database, "SELECT tr.name FROM [DB].sys.triggers tr INNER JOIN [DB].sys.sql_modules m ON m.object_id = tr.object_id " &
+                                                                    "INNER JOIN [DB].sys.tables t ON t.object_id = tr.parent_id INNER JOIN [DB].sys.schemas s ON s.schema_id = t.schema_id " &
+                                                                    "WHERE m.definition IS NULL AND s.name = @Schema AND t.name = @Table ORDER BY tr.name", Schema, Table)
+    End Function
+
+    ''' <summary>
+    ''' The tables of the schema that carry at least one encrypted trigger.
+    ''' </summary>
+    Friend Function GetEncryptedTriggerTables(ByVal Database As String, ByVal Schema As String) As List(Of RootObject)
+        Return GetEncryptedObjectNames(Of RootObject)(Database, "SELECT DISTINCT t.name FROM [DB].sys.triggers tr INNER JOIN [DB].sys.sql_modules m ON m.object_id = tr.object_id " &
+                                                                "INNER JOIN [DB].sys.tables t ON t.object_id = tr.parent_id INNER JOIN [DB].sys.schemas s ON s.schema_id = t.schema_id " &
+                                                                "WHERE m.definition IS NULL AND s.name = @Schema ORDER BY t.name", Schema)
+    End Function
     ''' <summary>
     ''' Collects encrypted object names in a fixed order: stored procedures, triggers table by
     ''' table, trigger tables, UDFs, then views. All are in the dbo schema, and duplicates are kept.

@@ -11,7 +11,7 @@ Partial Module SQL
     Private _decryptionCommand As SqlCommand
     Private _isAborting As Boolean
 
-    Private Function GStr(ByVal Input As Object) As String
+    Friend Function GStr(ByVal Input As Object) As String
         ' DBNull and Nothing both become an empty string.
         If TypeOf Input Is DBNull Then Return ""
         If Input Is Nothing Then Return ""
