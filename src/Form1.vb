@@ -326,6 +326,7 @@ Public Class Form1
         Dim strChangeLogPath As String = SafePath(Environment.GetFolderPath(Environment.SpecialFolder.Desktop) & "\" & MyConn.Database & "_DeletedFiles" & ".txt")
         Dim strErrorLogPath As String = SafePath(Environment.GetFolderPath(Environment.SpecialFolder.Desktop) & "\" & MyConn.Database & "_FileDeletionErrors" & ".txt")
 
+        IO.Directory.CreateDirectory(IO.Path.GetDirectoryName(strChangeLogPath))
         IO.File.WriteAllText(strChangeLogPath, sbChangeLog.ToString)
         strOrphanedAttachmentsLogPath = strChangeLogPath
         ' The error path is recorded only when errors were logged. The final prompt uses that to
@@ -460,6 +461,7 @@ Public Class Form1
         Dim strChangeLogPath As String = SafePath(Environment.GetFolderPath(Environment.SpecialFolder.Desktop) & "\" & MyConn.Database & "_DeletedDocuments" & ".txt")
         Dim strErrorLogPath As String = SafePath(Environment.GetFolderPath(Environment.SpecialFolder.Desktop) & "\" & MyConn.Database & "_DocumentDeletionErrors" & ".txt")
 
+        IO.Directory.CreateDirectory(IO.Path.GetDirectoryName(strChangeLogPath))
         IO.File.WriteAllText(strChangeLogPath, sbChangeLog.ToString)
         strZeroKBDocumentsLogPath = strChangeLogPath
         If sbErrorLog.Length > 0 Then
