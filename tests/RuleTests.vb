@@ -1,0 +1,47 @@
+''' <summary>
+''' The rules and error paths that the jobs rest on.
+''' </summary>
+Public Class RuleTests
+
+    Public Sub New()
+        Reset()
+    End Sub
+
+    <Fact>
+    Public Sub SqlGetDataTableGivesNothingWithoutAConnectionAndThrowsOnAFailingQuery()
+        Assert.Null(SQL.SqlGetDataTable(Nothing, "SELECT * FROM TBL_ATTACHMENT"))
+
+        Dim Connection As SqlClient.SqlConnection = GetSAPass.GetConn(Server, 10)
+        Connection.ChangeDatabase(TestDatabase)
+        Dim ex As Exception = Assert.ThrowsAny(Of Exception)(Function() SQL.SqlGetDataTable(Connection, "SELECT * FROM TBL_MISSING"))
+        Assert.StartsWith("Error performing query.", ex.Message)
+        Assert.IsType(Of SqlClient.SqlException)(ex.InnerException)
+        Assert.Equal(5, SQL.SqlGetDataTable(Connection, "SELECT * FROM TBL_ATTACHMENT").Rows.Count)
+    End Sub
+
+    <Fact>
+    Public Sub GStrTurnsDBNullAndNothingToEmptyAndBytesToTextWithoutNuls()
+        Assert.Equal("", SQL.GStr(DBNull.Value))
+        Assert.Equal("", SQL.GStr(Nothing))
+        Assert.Equal("AB", SQL.GStr(New Byte() {65, 0, 66}))
+        Assert.Equal("12", SQL.GStr(12))
+    End Sub
+
+    <Fact>
+    Public Sub AFailedDocumentDeletionIsLoggedAsAnErrorAndTheRestGoesOn()
+        RunSql("CREATE TRIGGER TBL_HISTORY_KEEP BEFORE DELETE ON TBL_HISTORY WHEN old.HISTORYID = 2 BEGIN SELECT RAISE(ABORT, 'history 2 is kept'); END;" &
+               "INSERT INTO TBL_HISTORY VALUES (6, -1); INSERT INTO TBL_ATTACHMENT VALUES (6, 'gone6.pdf', NULL);")
+        Using Form As Form1 = NewForm()
+            Connect(Form)
+            Form.chkDeleteDocumentsNoAttachment.Checked = True
+            Click(Form.cmdOK)
+            WaitFor(Function() Form.cmdCancel.Text = "&Close")
+
+            Assert.Equal({"1", "2", "3", "4", "5"}, Column("SELECT HISTORYID FROM TBL_HISTORY ORDER BY HISTORYID"))
+            Assert.Contains("Error deleting Document gone.pdf.  Error returned was", File.ReadAllText(Path.Combine(Desktop, TestDatabase & "_DocumentDeletionErrors.txt")))
+            Assert.Contains("Failed to Delete 1 Documents", File.ReadAllText(Path.Combine(Desktop, TestDatabase & "_DeletedDocuments.txt")))
+            Assert.Equal({"View Log Files?"}, PromptsSeen())
+        End Using
+    End Sub
+
+End Class
