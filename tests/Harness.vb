@@ -115,6 +115,14 @@ Friend Module Harness
         If Database <> "" Then Form.cboDatabase.SelectedItem = Database
     End Sub
 
+    ''' <summary>Connects to the test database, checks the chosen passes and clicks OK.</summary>
+    Friend Sub StartPasses(ByVal Form As Form1, ByVal Orphans As Boolean, ByVal Documents As Boolean)
+        Connect(Form)
+        Form.chkDeleteOrphanedAttachments.Checked = Orphans
+        Form.chkDeleteDocumentsNoAttachment.Checked = Documents
+        Click(Form.cmdOK)
+    End Sub
+
     ''' <summary>Works the window's messages until Condition holds.</summary>
     Friend Sub WaitFor(ByVal Condition As Func(Of Boolean), Optional ByVal Seconds As Integer = 60)
         Dim Until As Date = Now.AddSeconds(Seconds)

@@ -55,9 +55,7 @@ Public Class JobTests
     <Fact>
     Public Sub OrphanPassDeletesTheUnnamedFilesAndEmptiedFolders()
         Using Form As Form1 = NewForm()
-            Connect(Form)
-            Form.chkDeleteOrphanedAttachments.Checked = True
-            Click(Form.cmdOK)
+            StartPasses(Form, True, False)
             WaitFor(Function() PromptsSeen().Length > 0)
 
             Assert.Equal({"O'Neil.pdf", "REPORT.PDF", "a.pdf"}, Remaining())
@@ -72,9 +70,7 @@ Public Class JobTests
     <Fact>
     Public Sub DocumentPassDeletesTheHistoryOfAttachmentsWithNoFile()
         Using Form As Form1 = NewForm()
-            Connect(Form)
-            Form.chkDeleteDocumentsNoAttachment.Checked = True
-            Click(Form.cmdOK)
+            StartPasses(Form, False, True)
             WaitFor(Function() Form.cmdCancel.Text = "&Close")
 
             Assert.Equal({"1", "3", "4", "5"}, Column("SELECT HISTORYID FROM TBL_HISTORY ORDER BY HISTORYID"))
@@ -89,10 +85,7 @@ Public Class JobTests
     <Fact>
     Public Sub BothPassesRunInOneRunWithOnePrompt()
         Using Form As Form1 = NewForm()
-            Connect(Form)
-            Form.chkDeleteOrphanedAttachments.Checked = True
-            Form.chkDeleteDocumentsNoAttachment.Checked = True
-            Click(Form.cmdOK)
+            StartPasses(Form, True, True)
             WaitFor(Function() Form.cmdCancel.Text = "&Close")
 
             Assert.Equal({"O'Neil.pdf", "REPORT.PDF", "a.pdf"}, Remaining())
@@ -118,9 +111,7 @@ Public Class JobTests
     <Fact>
     Public Sub CancelStopsThePassAndClosesTheWindow()
         Dim Form As Form1 = NewForm()
-        Connect(Form)
-        Form.chkDeleteOrphanedAttachments.Checked = True
-        Click(Form.cmdOK)
+        StartPasses(Form, True, False)
         ' The pass rests a moment after listing the files, before its next check.
         WaitFor(Function() Form.lblStatus.Text = "Loading Attachment Files..." AndAlso Form.lblCount.Text = "1 of 1")
         Click(Form.cmdCancel)

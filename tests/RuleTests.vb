@@ -32,9 +32,7 @@ Public Class RuleTests
         RunSql("CREATE TRIGGER TBL_HISTORY_KEEP BEFORE DELETE ON TBL_HISTORY WHEN old.HISTORYID = 2 BEGIN SELECT RAISE(ABORT, 'history 2 is kept'); END;" &
                "INSERT INTO TBL_HISTORY VALUES (6, -1); INSERT INTO TBL_ATTACHMENT VALUES (6, 'gone6.pdf', NULL);")
         Using Form As Form1 = NewForm()
-            Connect(Form)
-            Form.chkDeleteDocumentsNoAttachment.Checked = True
-            Click(Form.cmdOK)
+            StartPasses(Form, False, True)
             WaitFor(Function() Form.cmdCancel.Text = "&Close")
 
             Assert.Equal({"1", "2", "3", "4", "5"}, Column("SELECT HISTORYID FROM TBL_HISTORY ORDER BY HISTORYID"))
