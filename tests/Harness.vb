@@ -99,7 +99,6 @@ Friend Module Harness
     ''' <summary>Form1 with its window made, as the program has it after Form1_Load.</summary>
     Friend Function NewForm() As Form1
         Dim Form As New Form1
-        Form.CreateControl()
         Dim Handle As IntPtr = Form.Handle
         Return Form
     End Function
