@@ -281,10 +281,10 @@ Public Class Form1
 
                 Dim strAttachmentFile As String = AttachmentFiles(i)
                 ' FILENAME in TBL_ATTACHMENT is matched as a path relative to the Attachments
-                ' root. The root prefix is stripped, then single quotes are doubled for the
-                ' DataTable.Select filter. For example, "D:\Store\Attachments\Sub\O'Neil.pdf"
-                ' becomes the filter FILENAME = 'Sub\O''Neil.pdf'.
-                Dim DataRows() As DataRow = AttachmentTable.Select("FILENAME = '" & strAttachmentFile.Replace(SafePath(strAttachmentsPath & "\"), "").Replace("'", "''") & "'")
+                ' root. The root prefix is stripped, the platform's separator becomes "\", then
+                ' single quotes are doubled for the DataTable.Select filter. For example,
+                ' "D:\Store\Attachments\Sub\O'Neil.pdf" becomes the filter FILENAME = 'Sub\O''Neil.pdf'.
+                Dim DataRows() As DataRow = AttachmentTable.Select("FILENAME = '" & strAttachmentFile.Replace(SafePath(strAttachmentsPath & "\"), "").Replace(IO.Path.DirectorySeparatorChar, "\").Replace("'", "''") & "'")
 
                 Dim boolExists As Boolean = False
                 If DataRows IsNot Nothing AndAlso DataRows.Length > 0 Then boolExists = True

@@ -48,8 +48,9 @@ Friend Module Harness
     End Function
 
     ''' <summary>
-    ''' A fresh test database and store. The store holds the named files "a.pdf", "O'Neil.pdf" and
-    ''' "REPORT.PDF" (named in lower case), and the unnamed "orphan.txt" and "Empty/orphan2.txt".
+    ''' A fresh test database and store. The store holds the named files "a.pdf", "O'Neil.pdf",
+    ''' "REPORT.PDF" (named in lower case) and "Sub/Contract.pdf" (named "Sub\Contract.pdf" under
+    ''' history 3), and the unnamed "orphan.txt" and "Empty/orphan2.txt".
     ''' History 2's attachment "gone.pdf" has no file; history 3 (type 0) is no candidate.
     ''' </summary>
     Friend Sub Reset()
@@ -62,7 +63,8 @@ Friend Module Harness
         Next
         If Directory.Exists(Store) Then Directory.Delete(Store, True)
         Directory.CreateDirectory(Path.Combine(Attachments, "Empty"))
-        For Each Name As String In {"a.pdf", "O'Neil.pdf", "REPORT.PDF", "orphan.txt", Path.Combine("Empty", "orphan2.txt")}
+        Directory.CreateDirectory(Path.Combine(Attachments, "Sub"))
+        For Each Name As String In {"a.pdf", "O'Neil.pdf", "REPORT.PDF", Path.Combine("Sub", "Contract.pdf"), "orphan.txt", Path.Combine("Empty", "orphan2.txt")}
             File.WriteAllText(Path.Combine(Attachments, Name), Name)
         Next
         For Each Log As String In Directory.GetFiles(Directory.CreateDirectory(Desktop).FullName, TestDatabase & "_*.txt")
@@ -75,7 +77,7 @@ Friend Module Harness
                "CREATE TRIGGER TBL_HISTORY_DELETE AFTER DELETE ON TBL_HISTORY BEGIN DELETE FROM TBL_ATTACHMENT WHERE HISTORYID = old.HISTORYID; END;" &
                "INSERT INTO CTL_DBCONFIG VALUES ('DATASTORE', 'ROOT', @Store);" &
                "INSERT INTO TBL_HISTORY VALUES (1, -1), (2, -1), (3, 0), (4, -1), (5, -1);" &
-               "INSERT INTO TBL_ATTACHMENT VALUES (1, 'a.pdf', NULL), (2, 'gone.pdf', 'Gone'), (3, 'gone3.pdf', NULL), (4, 'O''Neil.pdf', NULL), (5, 'report.pdf', NULL);")
+               "INSERT INTO TBL_ATTACHMENT VALUES (1, 'a.pdf', NULL), (2, 'gone.pdf', 'Gone'), (3, 'gone3.pdf', NULL), (3, 'Sub\Contract.pdf', NULL), (4, 'O''Neil.pdf', NULL), (5, 'report.pdf', NULL);")
         RunSql("", "Archive")
     End Sub
 

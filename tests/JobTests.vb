@@ -58,7 +58,7 @@ Public Class JobTests
             StartPasses(Form, True, False)
             WaitFor(Function() PromptsSeen().Length > 0)
 
-            Assert.Equal({"O'Neil.pdf", "REPORT.PDF", "a.pdf"}, Remaining())
+            Assert.Equal({"O'Neil.pdf", "REPORT.PDF", "Sub/Contract.pdf", "a.pdf"}, Remaining())
             Assert.False(Directory.Exists(Path.Combine(Attachments, "Empty")))
             Assert.Contains("Successfully Deleted 2 Files", File.ReadAllText(Path.Combine(Desktop, TestDatabase & "_DeletedFiles.txt")))
             Assert.Equal({"View Log File?"}, PromptsSeen())
@@ -74,8 +74,8 @@ Public Class JobTests
             WaitFor(Function() Form.cmdCancel.Text = "&Close")
 
             Assert.Equal({"1", "3", "4", "5"}, Column("SELECT HISTORYID FROM TBL_HISTORY ORDER BY HISTORYID"))
-            Assert.Equal({"1", "3", "4", "5"}, Column("SELECT HISTORYID FROM TBL_ATTACHMENT ORDER BY HISTORYID"))
-            Assert.Equal(5, Remaining().Length)
+            Assert.Equal({"1", "3", "3", "4", "5"}, Column("SELECT HISTORYID FROM TBL_ATTACHMENT ORDER BY HISTORYID"))
+            Assert.Equal(6, Remaining().Length)
             Assert.Contains("gone.pdf Document Deleted Successfully", File.ReadAllText(Path.Combine(Desktop, TestDatabase & "_DeletedDocuments.txt")))
             Assert.False(File.Exists(Path.Combine(Desktop, TestDatabase & "_DocumentDeletionErrors.txt")))
             Assert.Equal({"View Log File?"}, PromptsSeen())
@@ -88,7 +88,7 @@ Public Class JobTests
             StartPasses(Form, True, True)
             WaitFor(Function() Form.cmdCancel.Text = "&Close")
 
-            Assert.Equal({"O'Neil.pdf", "REPORT.PDF", "a.pdf"}, Remaining())
+            Assert.Equal({"O'Neil.pdf", "REPORT.PDF", "Sub/Contract.pdf", "a.pdf"}, Remaining())
             Assert.Equal({"1", "3", "4", "5"}, Column("SELECT HISTORYID FROM TBL_HISTORY ORDER BY HISTORYID"))
             Assert.True(File.Exists(Path.Combine(Desktop, TestDatabase & "_DeletedFiles.txt")))
             Assert.True(File.Exists(Path.Combine(Desktop, TestDatabase & "_DeletedDocuments.txt")))
@@ -104,7 +104,7 @@ Public Class JobTests
 
             Assert.Equal({"No Option Selected"}, PromptsSeen())
             Assert.True(Form.cmdOK.Enabled AndAlso Form.txtServer.Enabled AndAlso Form.cboDatabase.Enabled AndAlso Form.chkDeleteOrphanedAttachments.Enabled)
-            Assert.Equal(5, Remaining().Length)
+            Assert.Equal(6, Remaining().Length)
         End Using
     End Sub
 
@@ -118,7 +118,7 @@ Public Class JobTests
         Thread.Sleep(1500)
 
         Assert.True(Form.IsDisposed)
-        Assert.Equal(5, Remaining().Length)
+        Assert.Equal(6, Remaining().Length)
         Assert.False(File.Exists(Path.Combine(Desktop, TestDatabase & "_DeletedFiles.txt")))
         Assert.Empty(PromptsSeen())
     End Sub

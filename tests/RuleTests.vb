@@ -16,7 +16,7 @@ Public Class RuleTests
         Dim ex As Exception = Assert.ThrowsAny(Of Exception)(Function() SQL.SqlGetDataTable(Connection, "SELECT * FROM TBL_MISSING"))
         Assert.StartsWith("Error performing query.", ex.Message)
         Assert.IsType(Of SqlClient.SqlException)(ex.InnerException)
-        Assert.Equal(5, SQL.SqlGetDataTable(Connection, "SELECT * FROM TBL_ATTACHMENT").Rows.Count)
+        Assert.Equal(6, SQL.SqlGetDataTable(Connection, "SELECT * FROM TBL_ATTACHMENT").Rows.Count)
     End Sub
 
     <Fact>
