@@ -353,12 +353,12 @@ Public Class Form1
 
             If IO.File.Exists(strChangeLogPath) And IO.File.Exists(strErrorLogPath) Then
                 If MsgBox("The log files have been written to the desktop.  Some errors were encountered during processing.  Would you like to view the logs now?", MsgBoxStyle.YesNo, "View Log Files?") = MsgBoxResult.Yes Then
-                    System.Diagnostics.Process.Start(strChangeLogPath)
-                    System.Diagnostics.Process.Start(strErrorLogPath)
+                    OpenLog(strChangeLogPath)
+                    OpenLog(strErrorLogPath)
                 End If
             ElseIf IO.File.Exists(strChangeLogPath) And Not IO.File.Exists(strErrorLogPath) Then
                 If MsgBox("The log file has been written to the desktop.  Would you like to view the log now?", MsgBoxStyle.YesNo, "View Log File?") = MsgBoxResult.Yes Then
-                    System.Diagnostics.Process.Start(strChangeLogPath)
+                    OpenLog(strChangeLogPath)
                 End If
             End If
 
@@ -483,36 +483,36 @@ Public Class Form1
         ' both passes without errors, and the Else covers this pass alone.
         If strOrphanedAttachmentsLogPath.Trim.Length > 0 And strZeroKBDocumentsLogPath.Trim.Length > 0 And (strOrphanedAttachmentsErrorLogPath.Trim.Length > 0 Or strZeroKBDocumentsErrorLogPath.Trim.Length > 0) Then
             If MsgBox("The log files have been written to the desktop.  Some errors were encountered during processing.  Would you like to view the logs now?", MsgBoxStyle.YesNo, "View Log Files?") = MsgBoxResult.Yes Then
-                If strOrphanedAttachmentsLogPath.Trim.Length > 0 Then System.Diagnostics.Process.Start(strOrphanedAttachmentsLogPath)
-                If strZeroKBDocumentsLogPath.Trim.Length > 0 Then System.Diagnostics.Process.Start(strZeroKBDocumentsLogPath)
+                If strOrphanedAttachmentsLogPath.Trim.Length > 0 Then OpenLog(strOrphanedAttachmentsLogPath)
+                If strZeroKBDocumentsLogPath.Trim.Length > 0 Then OpenLog(strZeroKBDocumentsLogPath)
 
-                If strOrphanedAttachmentsErrorLogPath.Trim.Length > 0 Then System.Diagnostics.Process.Start(strOrphanedAttachmentsErrorLogPath)
-                If strZeroKBDocumentsErrorLogPath.Trim.Length > 0 Then System.Diagnostics.Process.Start(strZeroKBDocumentsErrorLogPath)
+                If strOrphanedAttachmentsErrorLogPath.Trim.Length > 0 Then OpenLog(strOrphanedAttachmentsErrorLogPath)
+                If strZeroKBDocumentsErrorLogPath.Trim.Length > 0 Then OpenLog(strZeroKBDocumentsErrorLogPath)
             End If
         ElseIf strOrphanedAttachmentsLogPath.Trim.Length > 0 And strZeroKBDocumentsLogPath.Trim.Length > 0 And (strOrphanedAttachmentsErrorLogPath.Trim.Length = 0 And strZeroKBDocumentsErrorLogPath.Trim.Length = 0) Then
             If MsgBox("The log files have been written to the desktop.  Would you like to view the logs now?", MsgBoxStyle.YesNo, "View Log Files?") = MsgBoxResult.Yes Then
-                If strOrphanedAttachmentsLogPath.Trim.Length > 0 Then System.Diagnostics.Process.Start(strOrphanedAttachmentsLogPath)
-                If strZeroKBDocumentsLogPath.Trim.Length > 0 Then System.Diagnostics.Process.Start(strZeroKBDocumentsLogPath)
+                If strOrphanedAttachmentsLogPath.Trim.Length > 0 Then OpenLog(strOrphanedAttachmentsLogPath)
+                If strZeroKBDocumentsLogPath.Trim.Length > 0 Then OpenLog(strZeroKBDocumentsLogPath)
 
-                If strOrphanedAttachmentsErrorLogPath.Trim.Length > 0 Then System.Diagnostics.Process.Start(strOrphanedAttachmentsErrorLogPath)
-                If strZeroKBDocumentsErrorLogPath.Trim.Length > 0 Then System.Diagnostics.Process.Start(strZeroKBDocumentsErrorLogPath)
+                If strOrphanedAttachmentsErrorLogPath.Trim.Length > 0 Then OpenLog(strOrphanedAttachmentsErrorLogPath)
+                If strZeroKBDocumentsErrorLogPath.Trim.Length > 0 Then OpenLog(strZeroKBDocumentsErrorLogPath)
             End If
         Else
             If strZeroKBDocumentsErrorLogPath.Trim.Length > 0 Then
                 If MsgBox("The log files have been written to the desktop.  Some errors were encountered during processing.  Would you like to view the logs now?", MsgBoxStyle.YesNo, "View Log Files?") = MsgBoxResult.Yes Then
-                    If strOrphanedAttachmentsLogPath.Trim.Length > 0 Then System.Diagnostics.Process.Start(strOrphanedAttachmentsLogPath)
-                    If strZeroKBDocumentsLogPath.Trim.Length > 0 Then System.Diagnostics.Process.Start(strZeroKBDocumentsLogPath)
+                    If strOrphanedAttachmentsLogPath.Trim.Length > 0 Then OpenLog(strOrphanedAttachmentsLogPath)
+                    If strZeroKBDocumentsLogPath.Trim.Length > 0 Then OpenLog(strZeroKBDocumentsLogPath)
 
-                    If strOrphanedAttachmentsErrorLogPath.Trim.Length > 0 Then System.Diagnostics.Process.Start(strOrphanedAttachmentsErrorLogPath)
-                    If strZeroKBDocumentsErrorLogPath.Trim.Length > 0 Then System.Diagnostics.Process.Start(strZeroKBDocumentsErrorLogPath)
+                    If strOrphanedAttachmentsErrorLogPath.Trim.Length > 0 Then OpenLog(strOrphanedAttachmentsErrorLogPath)
+                    If strZeroKBDocumentsErrorLogPath.Trim.Length > 0 Then OpenLog(strZeroKBDocumentsErrorLogPath)
                 End If
             Else
                 If MsgBox("The log file has been written to the desktop.  Would you like to view the logs now?", MsgBoxStyle.YesNo, "View Log File?") = MsgBoxResult.Yes Then
-                    If strOrphanedAttachmentsLogPath.Trim.Length > 0 Then System.Diagnostics.Process.Start(strOrphanedAttachmentsLogPath)
-                    If strZeroKBDocumentsLogPath.Trim.Length > 0 Then System.Diagnostics.Process.Start(strZeroKBDocumentsLogPath)
+                    If strOrphanedAttachmentsLogPath.Trim.Length > 0 Then OpenLog(strOrphanedAttachmentsLogPath)
+                    If strZeroKBDocumentsLogPath.Trim.Length > 0 Then OpenLog(strZeroKBDocumentsLogPath)
 
-                    If strOrphanedAttachmentsErrorLogPath.Trim.Length > 0 Then System.Diagnostics.Process.Start(strOrphanedAttachmentsErrorLogPath)
-                    If strZeroKBDocumentsErrorLogPath.Trim.Length > 0 Then System.Diagnostics.Process.Start(strZeroKBDocumentsErrorLogPath)
+                    If strOrphanedAttachmentsErrorLogPath.Trim.Length > 0 Then OpenLog(strOrphanedAttachmentsErrorLogPath)
+                    If strZeroKBDocumentsErrorLogPath.Trim.Length > 0 Then OpenLog(strZeroKBDocumentsErrorLogPath)
                 End If
             End If
         End If
@@ -573,6 +573,15 @@ Public Class Form1
     End Sub
     Private Sub doSetControlText(ByVal Control As Control, ByVal Text As String)
         Control.Text = Text
+    End Sub
+
+    Private Sub OpenLog(ByVal strPath As String)
+        ' Mono cannot open a document through the shell, so on Unix the desktop's viewer opens it.
+        If Environment.OSVersion.Platform = PlatformID.Unix Then
+            System.Diagnostics.Process.Start("xdg-open", """" & strPath & """")
+        Else
+            System.Diagnostics.Process.Start(strPath)
+        End If
     End Sub
 
     Private Sub cmdCancel_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles cmdCancel.Click

@@ -17,11 +17,14 @@ Friend Module Harness
     Friend ReadOnly Attachments As String = Path.Combine(Store, "Attachments")
     Friend ReadOnly Desktop As String = Environment.GetFolderPath(Environment.SpecialFolder.Desktop)
 
+    ' How the message boxes are answered; Reset sets it back to No.
+    Friend Answer As DialogResult = DialogResult.No
+
     ' The captions of the message boxes answered since the last Reset, in order.
     Friend ReadOnly Prompts As New List(Of String)
 
     Sub New()
-        ' Every message box is answered No (an OK box simply closes), from whichever thread it is on.
+        ' Every message box is answered with Answer (an OK box simply closes), from whichever thread it is on.
         Dim Answerer As New Threading.Thread(
             Sub()
                 Do
@@ -32,7 +35,7 @@ Friend Module Harness
                                 If Box.Tag Is Nothing Then Prompts.Add(Box.Text)
                             End SyncLock
                             Box.Tag = "answered"
-                            Box.BeginInvoke(Sub() Box.DialogResult = DialogResult.No)
+                            Box.BeginInvoke(Sub() Box.DialogResult = Answer)
                         Next
                     Catch ex As InvalidOperationException
                     End Try
@@ -57,6 +60,7 @@ Friend Module Harness
         SyncLock Prompts
             Prompts.Clear()
         End SyncLock
+        Answer = DialogResult.No
         Directory.CreateDirectory(DataFolder)
         For Each Database As String In Directory.GetFiles(DataFolder, "*.db")
             File.Delete(Database)

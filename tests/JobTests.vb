@@ -97,6 +97,32 @@ Public Class JobTests
     End Sub
 
     <Fact>
+    Public Sub AnsweringYesOpensEachLogInTheViewer()
+        ' A recording viewer, first on PATH: it writes each path that it is asked to open.
+        Dim Viewer As String = Directory.CreateDirectory(Path.Combine(Path.GetTempPath(), "oad-viewer")).FullName
+        Dim Opened As String = Path.Combine(Viewer, "opened.txt")
+        File.Delete(Opened)
+        File.WriteAllText(Path.Combine(Viewer, "xdg-open"), "#!/bin/sh" & vbLf & "echo ""$1"" >> """ & Opened & """" & vbLf)
+        Process.Start("chmod", "+x """ & Path.Combine(Viewer, "xdg-open") & """").WaitForExit()
+        Dim SearchPath As String = Environment.GetEnvironmentVariable("PATH")
+        Environment.SetEnvironmentVariable("PATH", Viewer & Path.PathSeparator & SearchPath)
+        Answer = DialogResult.Yes
+        Try
+            Using Form As Form1 = NewForm()
+                StartPasses(Form, True, True)
+                WaitFor(Function() Form.cmdCancel.Text = "&Close")
+                WaitFor(Function() File.Exists(Opened) AndAlso File.ReadAllLines(Opened).Length = 2)
+
+                Assert.Equal({Path.Combine(Desktop, TestDatabase & "_DeletedDocuments.txt"), Path.Combine(Desktop, TestDatabase & "_DeletedFiles.txt")}, File.ReadAllLines(Opened).OrderBy(Function(f) f, StringComparer.Ordinal))
+                Assert.Equal({"View Log Files?"}, PromptsSeen())
+                Assert.Equal("Processing Complete", Form.lblStatus.Text)
+            End Using
+        Finally
+            Environment.SetEnvironmentVariable("PATH", SearchPath)
+        End Try
+    End Sub
+
+    <Fact>
     Public Sub OkWithNoOptionSaysSoAndEnablesTheControlsAgain()
         Using Form As Form1 = NewForm()
             Connect(Form)
