@@ -429,10 +429,11 @@ Public Class Form1
         For i As Integer = 0 To (AttachmentTable.Rows.Count - 1)
             If ExitThread = True Then Exit Sub
 
-            ' This matches by file name alone, upper-cased on both sides (see 353). A file with
-            ' the same name in any subfolder counts as present, and case differences never cause a
-            ' miss.
-            Dim filesDR() As DataRow = FileTable.Select("FileName = '" & AttachmentTable.Rows(i)("FILENAME").Replace("'", "''").toupper & "'")
+            ' This matches by file name alone, upper-cased on both sides (see 353). A FILENAME
+            ' stored as a path relative to the root ("Sub\Contract.pdf") is cut to its file name
+            ' first. A file with the same name in any subfolder counts as present, and case
+            ' differences never cause a miss.
+            Dim filesDR() As DataRow = FileTable.Select("FileName = '" & IO.Path.GetFileName(AttachmentTable.Rows(i)("FILENAME").Replace("\", IO.Path.DirectorySeparatorChar)).Replace("'", "''").toupper & "'")
 
             Dim boolDocumentExists As Boolean = False
             If filesDR IsNot Nothing AndAlso filesDR.Length > 0 Then boolDocumentExists = True

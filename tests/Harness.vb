@@ -53,7 +53,7 @@ Friend Module Harness
     ''' <summary>
     ''' A fresh test database and store. The store holds the named files "a.pdf", "O'Neil.pdf",
     ''' "REPORT.PDF" (named in lower case) and "Sub/Contract.pdf" (named "Sub\Contract.pdf" under
-    ''' history 3), and the unnamed "orphan.txt" and "Empty/orphan2.txt".
+    ''' history 4), and the unnamed "orphan.txt" and "Empty/orphan2.txt".
     ''' History 2's attachment "gone.pdf" has no file; history 3 (type 0) is no candidate.
     ''' </summary>
     Friend Sub Reset()
@@ -81,7 +81,7 @@ Friend Module Harness
                "CREATE TRIGGER TBL_HISTORY_DELETE AFTER DELETE ON TBL_HISTORY BEGIN DELETE FROM TBL_ATTACHMENT WHERE HISTORYID = old.HISTORYID; END;" &
                "INSERT INTO CTL_DBCONFIG VALUES ('DATASTORE', 'ROOT', @Store);" &
                "INSERT INTO TBL_HISTORY VALUES (1, -1), (2, -1), (3, 0), (4, -1), (5, -1);" &
-               "INSERT INTO TBL_ATTACHMENT VALUES (1, 'a.pdf', NULL), (2, 'gone.pdf', 'Gone'), (3, 'gone3.pdf', NULL), (3, 'Sub\Contract.pdf', NULL), (4, 'O''Neil.pdf', NULL), (5, 'report.pdf', NULL);")
+               "INSERT INTO TBL_ATTACHMENT VALUES (1, 'a.pdf', NULL), (2, 'gone.pdf', 'Gone'), (3, 'gone3.pdf', NULL), (4, 'Sub\Contract.pdf', NULL), (4, 'O''Neil.pdf', NULL), (5, 'report.pdf', NULL);")
         RunSql("", "Archive")
     End Sub
 

@@ -74,7 +74,7 @@ Public Class JobTests
             WaitFor(Function() Form.cmdCancel.Text = "&Close")
 
             Assert.Equal({"1", "3", "4", "5"}, Column("SELECT HISTORYID FROM TBL_HISTORY ORDER BY HISTORYID"))
-            Assert.Equal({"1", "3", "3", "4", "5"}, Column("SELECT HISTORYID FROM TBL_ATTACHMENT ORDER BY HISTORYID"))
+            Assert.Equal({"1", "3", "4", "4", "5"}, Column("SELECT HISTORYID FROM TBL_ATTACHMENT ORDER BY HISTORYID"))
             Assert.Equal(6, Remaining().Length)
             Assert.Contains("gone.pdf Document Deleted Successfully", File.ReadAllText(Path.Combine(Desktop, TestDatabase & "_DeletedDocuments.txt")))
             Assert.False(File.Exists(Path.Combine(Desktop, TestDatabase & "_DocumentDeletionErrors.txt")))
