@@ -224,13 +224,27 @@ Public Class Form1
     Private Sub Worker()
         ' Orphan file deletion runs first, and the document pass owns the final control reset and
         ' prompt.
-        If boolDeleteOrphanedAttachments = True Then
-            OrphanedAttachmentWorker()
-        End If
+        Try
+            If boolDeleteOrphanedAttachments = True Then
+                OrphanedAttachmentWorker()
+            End If
 
-        If boolDeleteDocumentsNoAttachment = True Then
-            ZeroFileSizeAttachmentWorker()
-        End If
+            If boolDeleteDocumentsNoAttachment = True Then
+                ZeroFileSizeAttachmentWorker()
+            End If
+        Catch ex As Exception When ExitThread = True
+            ' Cancel has closed the window, so the run ends at the first update that finds it gone.
+        Catch ex As Exception
+            ' A failed query or folder listing ends the run: the user is told and the controls are
+            ' enabled again.
+            MsgBox("An error was encountered during processing.  Error returned was " & ex.Message, MsgBoxStyle.Critical, "Processing Error")
+            EnableDisableControl(cmdOK, True)
+            EnableDisableControl(txtServer, True)
+            EnableDisableControl(cmdConnect, True)
+            EnableDisableControl(cboDatabase, True)
+            EnableDisableControl(chkDeleteDocumentsNoAttachment, True)
+            EnableDisableControl(chkDeleteOrphanedAttachments, True)
+        End Try
     End Sub
 
     Private Sub OrphanedAttachmentWorker()

@@ -147,6 +147,18 @@ Public Class JobTests
         Assert.Equal(6, Remaining().Length)
         Assert.False(File.Exists(Path.Combine(Desktop, TestDatabase & "_DeletedFiles.txt")))
         Assert.Empty(PromptsSeen())
+
+        ' A cancel during the rest after the log is written, with no check before the next update.
+        Reset()
+        Form = NewForm()
+        StartPasses(Form, True, False)
+        WaitFor(Function() Form.lblStatus.Text = "Writing Logs..." AndAlso Form.lblCount.Text = "1 of 1")
+        Click(Form.cmdCancel)
+        Thread.Sleep(1500)
+
+        Assert.True(Form.IsDisposed)
+        Assert.True(File.Exists(Path.Combine(Desktop, TestDatabase & "_DeletedFiles.txt")))
+        Assert.Empty(PromptsSeen())
     End Sub
 
 End Class

@@ -42,4 +42,18 @@ Public Class RuleTests
         End Using
     End Sub
 
+    <Fact>
+    Public Sub AFailingPassSaysSoAndEnablesTheControlsAgain()
+        Directory.Delete(Attachments, True)
+        Using Form As Form1 = NewForm()
+            StartPasses(Form, True, True)
+            ' The last control that the run enables again.
+            WaitFor(Function() Form.chkDeleteOrphanedAttachments.Enabled)
+
+            Assert.Equal({"Processing Error"}, PromptsSeen())
+            Assert.True(Form.cmdOK.Enabled AndAlso Form.txtServer.Enabled AndAlso Form.cboDatabase.Enabled)
+            Assert.Equal(5, Column("SELECT HISTORYID FROM TBL_HISTORY").Length)
+        End Using
+    End Sub
+
 End Class
