@@ -505,7 +505,7 @@ Partial Module SQL
                         Success = True
                     Catch ex As Exception
                         ' Every failure counts toward AttemptNum, including lock and reconnect
-                        ' retries, but only the Else branch compares it with 30.
+                        ' retries, but only the ConnectionString and Else branches compare it with 30.
                         AttemptNum += 1
 
                         If IsInStr(ex.Message, "lock") Or IsInStr(ex.Message, "already open datareader") Then
@@ -529,7 +529,7 @@ Partial Module SQL
                             End Try
 
                         ElseIf IsInStr(ex.Message, "ConnectionString property") Then 'Need to cache the SQLConnection's ConnString when we create the connection.
-
+                            If AttemptNum >= 30 Then Throw New Exception("Error performing query.  Query used was:" & vbCrLf & Query, ex) 'eventlog
                         Else
                             If AttemptNum >= 30 Then
                                 Throw New Exception("Error performing query.  Query used was:" & vbCrLf & Query, ex) 'eventlog
@@ -677,7 +677,8 @@ Partial Module SQL
                                 Connection.Open()
                                 Connection.ChangeDatabase(Database)
                             Catch ex2 As Exception
-
+                                ' A connection that can't be opened again counts toward the limit.
+                                If AttemptNum >= 30 Then Throw New Exception("Error performing query.  Query used was:" & vbCrLf & Query, ex2) 'eventlog
                             End Try
 
                         ElseIf IsInStr(ex.Message, "ConnectionString property") Then 'Need to cache the SQLConnection's ConnString when we create the connection.

@@ -17,6 +17,14 @@ Public Class RuleTests
         Assert.StartsWith("Error performing query.", ex.Message)
         Assert.IsType(Of SqlClient.SqlException)(ex.InnerException)
         Assert.Equal(6, SQL.SqlGetDataTable(Connection, "SELECT * FROM TBL_ATTACHMENT").Rows.Count)
+
+        ' A connection with no string, and a server that can't be reached again: the retries end.
+        For Each Query As Func(Of DataTable) In {Function() SQL.SqlGetDataTable(New SqlClient.SqlConnection(), "SELECT * FROM TBL_ATTACHMENT"),
+                                                 Function() SQL.SqlGetDataTableUsingTempTable(New SqlClient.SqlConnection("Server=localhost,1;Connect Timeout=1"), "SELECT * FROM TBL_ATTACHMENT", "")}
+            Dim Attempt As Task = Task.Run(Query)
+            Assert.True(CType(Attempt, IAsyncResult).AsyncWaitHandle.WaitOne(TimeSpan.FromSeconds(30)), "the query is still being retried")
+            Assert.StartsWith("Error performing query.", Attempt.Exception.InnerException.Message)
+        Next
     End Sub
 
     <Fact>
