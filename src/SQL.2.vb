@@ -307,9 +307,9 @@ Partial Module SQL
         SQLGetFieldNames = Fields
     End Function
 
-    Friend Function SQLGetPrimaryKey(ByVal Connection As SqlConnection, ByVal TableName As String) As String
-        ' sp_pkeys returns one row per key column, but only the first is returned. For a composite
-        ' key the caller sees a single column name.
+    Friend Function SQLGetPrimaryKey(ByVal Connection As SqlConnection, ByVal TableName As String) As String()
+        ' sp_pkeys returns one row per key column, in key order, and all of them are returned. For a
+        ' composite key the caller sees every column name.
         Dim DA2 As New SqlDataAdapter("EXEC sp_pkeys '" & TableName.Replace("'", "''") & "'", Connection)
         Dim DS2 As New DataSet
         Dim Drive As String() = New String() {}
@@ -324,8 +324,8 @@ Partial Module SQL
                 Next
             End With
 
-            'only use the first result or nothing..
-            Return Drive(0)
+            'use every result, or nothing when the table has no key..
+            If Drive.Length > 0 Then Return Drive
         Catch ex As SqlClient.SqlException
             MsgBox(ex.Message)
         End Try
@@ -418,8 +418,8 @@ Partial Module SQL
     ''' <summary>
     ''' Builds statement text only and does not execute it. The connection is used just to look up
     ''' the primary key. Both rows detached gives an INSERT; otherwise an UPDATE of the changed
-    ''' columns keyed on the first primary-key column. Exceptions are swallowed and the text built
-    ''' so far is returned.
+    ''' columns keyed on every primary-key column. Exceptions are swallowed and an empty string is
+    ''' returned.
     ''' </summary>
     Friend Function SQLGetInsertUpdateCommand(ByVal TableName As String, ByVal OriginalRow As DataRow, ByVal UpdatedRow As DataRow, ByVal SQLServer As String, ByVal SQLDatabase As String, ByVal SQLUsername As String, ByVal SQLPassword As String, Optional ByVal SkipColumns As String = "") As String
         Dim SqlConnection As SqlConnection = Nothing
@@ -430,7 +430,7 @@ Partial Module SQL
             SqlConnection = SQLConnect(SQLServer, "SQL", SQLDatabase, SQLUsername, SQLPassword, 90, 500, "")
             If SqlConnection.State <> ConnectionState.Open Then SqlConnection.Open()
 
-            Dim PK As String = SQLGetPrimaryKey(SqlConnection, TableName)
+            Dim PK As String() = SQLGetPrimaryKey(SqlConnection, TableName)
 
             ' A fresh row from the same table is detached and has every column, so a new
             ' UpdatedRow leads to the INSERT branch.
@@ -493,9 +493,9 @@ Partial Module SQL
                             'both are the same type, compare the data
                             Try
                                 If Not UpdatedRowValue.GetType Is GetType(System.DBNull) Then
-                                    ' Late-bound <> follows Option Compare Text, so "abc" and
-                                    ' "ABC" compare equal here and are not treated as changed.
-                                    If UpdatedRowValue <> OriginalRowValue Then
+                                    ' Equals compares text case-sensitively, so "abc" and "ABC"
+                                    ' are treated as changed.
+                                    If Not UpdatedRowValue.Equals(OriginalRowValue) Then
                                         Changed = True
                                     End If
                                 End If
@@ -509,9 +509,9 @@ Partial Module SQL
                     Catch ex As Exception
 
                     End Try
-                    ' This overrides every decision above. Equal GStr text means unchanged, even
-                    ' when the types differ.
-                    If GStr(UpdatedRowValue) = GStr(OriginalRowValue) Then Changed = False
+                    ' This overrides every decision above. Equal GStr text, case included, means
+                    ' unchanged, even when the types differ.
+                    If String.Equals(GStr(UpdatedRowValue), GStr(OriginalRowValue)) Then Changed = False
 
 
                     'add column to update statement if changed
@@ -527,15 +527,16 @@ Partial Module SQL
                     End If
                 Next
                 SQLStatement &= ColumnNames.ToString
-                ' The key value comes from OriginalRow, so an edited key still targets the old
-                ' row.
-                SQLStatement &= " WHERE [" & PK & "] = '" & GStr(OriginalRow(PK)).Replace("'", "''") & "'"
+                ' The key values come from OriginalRow, so an edited key still targets the old
+                ' row. Every column of a composite key is matched.
+                SQLStatement &= " WHERE " & String.Join(" AND ", PK.Select(Function(Key) "[" & Key & "] = '" & GStr(OriginalRow(Key)).Replace("'", "''") & "'"))
                 ' With nothing changed, a SELECT that reads no rows is returned in place of an
                 ' UPDATE with an empty SET.
                 If Columns.Count = 0 Then SQLStatement = "SELECT TOP 0 * FROM [" & TableName & "]"
             End If
         Catch ex As Exception
-
+            ' A statement left half built, such as an UPDATE without its WHERE, is not returned.
+            SQLStatement = ""
         End Try
 
         ' The connection is closed whether or not a statement was built.

@@ -36,6 +36,28 @@ Public Class RuleTests
     End Sub
 
     <Fact>
+    Public Sub AnUpdateIsKeyedOnTheWholePrimaryKeyAndCountsACaseChange()
+        RunSql("CREATE TABLE TBL_CONTACT (A INTEGER, B INTEGER, NAME TEXT, PRIMARY KEY (A, B))")
+        Dim Table As New DataTable
+        Table.Columns.Add("A", GetType(Integer))
+        Table.Columns.Add("B", GetType(Integer))
+        Table.Columns.Add("NAME", GetType(String))
+        Dim Original As DataRow = Table.Rows.Add(1, 2, "abc")
+        Table.AcceptChanges()
+        Dim Updated As DataRow = Table.NewRow()
+        Updated.ItemArray = {1, 2, "ABC"}
+        Dim Password As String = OrphanedAttachmentDeleter.My.MySettings.Default.SAPassword
+
+        Assert.Equal("UPDATE [TBL_CONTACT] SET [NAME] = 'ABC' WHERE [A] = '1' AND [B] = '2'", SQL.SQLGetInsertUpdateCommand("TBL_CONTACT", Original, Updated, Server, TestDatabase, "sa", Password))
+
+        ' A table with no primary key: no key is found, and no UPDATE without its WHERE is given.
+        Dim Connection As SqlClient.SqlConnection = GetSAPass.GetConn(Server, 10)
+        Connection.ChangeDatabase(TestDatabase)
+        Assert.Null(SQL.SQLGetPrimaryKey(Connection, "TBL_ATTACHMENT"))
+        Assert.Equal("", SQL.SQLGetInsertUpdateCommand("TBL_ATTACHMENT", Original, Updated, Server, TestDatabase, "sa", Password))
+    End Sub
+
+    <Fact>
     Public Sub AFailedDocumentDeletionIsLoggedAsAnErrorAndTheRestGoesOn()
         RunSql("CREATE TRIGGER TBL_HISTORY_KEEP BEFORE DELETE ON TBL_HISTORY WHEN old.HISTORYID = 2 BEGIN SELECT RAISE(ABORT, 'history 2 is kept'); END;" &
                "INSERT INTO TBL_HISTORY VALUES (6, -1); INSERT INTO TBL_ATTACHMENT VALUES (6, 'gone6.pdf', NULL);")

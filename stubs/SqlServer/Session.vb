@@ -217,9 +217,11 @@ Friend Class Session
         Loop
     End Function
 
-    ' Runs the statements on SQLite; master..sysdatabases is the databases that the folder holds.
+    ' Runs the statements on SQLite; master..sysdatabases is the databases that the folder holds,
+    ' and EXEC sp_pkeys 'table' gives the columns of the table's primary key in key order.
     Private Sub Execute(ByVal Text As String, ByVal Parameters As Dictionary(Of String, Object), ByVal DoneToken As Byte)
         Try
+            Text = Regex.Replace(Text, "^\s*EXEC\s+sp_pkeys\s+'((?:[^']|'')*)'\s*$", "SELECT '$1' AS TABLE_NAME, name AS COLUMN_NAME, pk AS KEY_SEQ FROM pragma_table_info('$1') WHERE pk > 0 ORDER BY pk", RegexOptions.IgnoreCase)
             Dim SysDatabases As New Regex("(\[?master\]?\s*\.\s*(\[?dbo\]?)?\s*\.\s*)?\[?\bsysdatabases\b\]?", RegexOptions.IgnoreCase)
             If SysDatabases.IsMatch(Text) Then
                 Text = SysDatabases.Replace(Text, "temp.sysdatabases")
