@@ -184,7 +184,8 @@ Partial Module SQL
     End Function
 
     ''' <summary>
-    ''' Reads only the first row. ToString turns DBNull into an empty string.
+    ''' Reads only the first row. ToString turns DBNull into an empty string, and no row, or no
+    ''' table after a failed fill, gives an empty string too.
     ''' </summary>
     Friend Function SQLGetField(ByRef Connection As SqlConnection, ByVal TableName As String, ByVal FieldName As String, ByVal Query As String) As String
         Dim DA As New SqlDataAdapter("SELECT * FROM " & TableName & " " & Query, Connection)
@@ -196,7 +197,11 @@ Partial Module SQL
             MsgBox(ex.Message)
         End Try
 
-        SQLGetField = DS.Tables(TableName).Rows(0).Item(FieldName).ToString
+        If DS.Tables.Contains(TableName) AndAlso DS.Tables(TableName).Rows.Count > 0 Then
+            SQLGetField = DS.Tables(TableName).Rows(0).Item(FieldName).ToString
+        Else
+            SQLGetField = ""
+        End If
     End Function
 
     Friend Function SQLGetField(ByRef Connection As SqlConnection, ByVal FieldName As String, ByVal Query As String) As String
@@ -209,7 +214,11 @@ Partial Module SQL
             MsgBox(ex.Message)
         End Try
 
-        SQLGetField = GStr(DS.Tables(0).Rows(0).Item(FieldName))
+        If DS.Tables.Count > 0 AndAlso DS.Tables(0).Rows.Count > 0 Then
+            SQLGetField = GStr(DS.Tables(0).Rows(0).Item(FieldName))
+        Else
+            SQLGetField = ""
+        End If
     End Function
 
     ''' <summary>

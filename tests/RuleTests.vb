@@ -36,6 +36,16 @@ Public Class RuleTests
     End Sub
 
     <Fact>
+    Public Sub SQLGetFieldGivesAnEmptyStringWhenNoRowMatches()
+        Dim Connection As SqlClient.SqlConnection = GetSAPass.GetConn(Server, 10)
+        Connection.ChangeDatabase(TestDatabase)
+
+        Assert.Equal("a.pdf", SQL.SQLGetField(Connection, "TBL_ATTACHMENT", "FILENAME", "WHERE HISTORYID = 1"))
+        Assert.Equal("", SQL.SQLGetField(Connection, "TBL_ATTACHMENT", "FILENAME", "WHERE HISTORYID = 99"))
+        Assert.Equal("", SQL.SQLGetField(Connection, "FILENAME", "SELECT FILENAME FROM TBL_ATTACHMENT WHERE HISTORYID = 99"))
+    End Sub
+
+    <Fact>
     Public Sub AnUpdateIsKeyedOnTheWholePrimaryKeyAndCountsACaseChange()
         RunSql("CREATE TABLE TBL_CONTACT (A INTEGER, B INTEGER, NAME TEXT, PRIMARY KEY (A, B))")
         Dim Table As New DataTable
