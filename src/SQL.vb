@@ -613,7 +613,7 @@ Partial Module SQL
             Dim DTCopy As DataTable
 
             ' A # prefix makes a session-local temp table. The SELECT below must run on the same
-            ' connection that created it, and the table lasts until that session ends.
+            ' connection that created it, and drops the table once its rows are read.
             Dim TempTable As String = "#SQLTMP" & GRand(1000000, 9999999)
 
             ' String.Replace is ordinal and replaces every " FROM ", including those in
@@ -629,17 +629,18 @@ Partial Module SQL
                 Dim TempDataset As DataSet
 
                 ' Each retry reruns both the SELECT INTO and the SELECT, so a reconnect rebuilds
-                ' the temp table in the new session.
+                ' the temp table in the new session. One left by an earlier attempt in the same
+                ' session is dropped first.
                 Do Until Success = True
                     Try
-                        SqlCom = New SqlCommand(Query, Connection)
+                        SqlCom = New SqlCommand("IF OBJECT_ID('tempdb.." & TempTable & "') IS NOT NULL DROP TABLE " & TempTable & "; " & Query, Connection)
                         SqlCom.CommandTimeout = 0
                         SqlCom.ExecuteNonQuery()
                         SqlCom.Dispose()
 
                         ' OrderBy is appended after trimming, for example "ORDER BY Name". An
                         ' empty OrderBy returns the rows in no set order.
-                        SqlCom = New SqlCommand("SELECT * FROM " & TempTable & " " & OrderBy.Trim, Connection)
+                        SqlCom = New SqlCommand("SELECT * FROM " & TempTable & " " & OrderBy.Trim & "; DROP TABLE " & TempTable, Connection)
                         SqlCom.CommandTimeout = 0
 
                         SqlDatAdapt = New SqlDataAdapter(SqlCom)
