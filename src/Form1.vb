@@ -137,6 +137,8 @@ Public Class Form1
     End Sub
     Private Sub ConnectToSQL(ByVal Server As String)
         Try
+            ' The connection that MyConn held is closed, whether or not this one opens.
+            If MyConn IsNot Nothing Then MyConn.Close()
             Dim Connection As SqlConnection = GetSAPass.GetConn(Server, 10)
 
             ' MyConn is replaced only by an open connection. Any failure sets it to Nothing and
@@ -365,12 +367,12 @@ Public Class Form1
 
             UpdateStatus("Processing Complete", 0, 1)
 
-            If IO.File.Exists(strChangeLogPath) And IO.File.Exists(strErrorLogPath) Then
+            If IO.File.Exists(strChangeLogPath) And strOrphanedAttachmentsErrorLogPath.Trim.Length > 0 Then
                 If MsgBox("The log files have been written to the desktop.  Some errors were encountered during processing.  Would you like to view the logs now?", MsgBoxStyle.YesNo, "View Log Files?") = MsgBoxResult.Yes Then
                     OpenLog(strChangeLogPath)
                     OpenLog(strErrorLogPath)
                 End If
-            ElseIf IO.File.Exists(strChangeLogPath) And Not IO.File.Exists(strErrorLogPath) Then
+            ElseIf IO.File.Exists(strChangeLogPath) And strOrphanedAttachmentsErrorLogPath.Trim.Length = 0 Then
                 If MsgBox("The log file has been written to the desktop.  Would you like to view the log now?", MsgBoxStyle.YesNo, "View Log File?") = MsgBoxResult.Yes Then
                     OpenLog(strChangeLogPath)
                 End If
