@@ -69,6 +69,8 @@ Partial Module SQL
                         If IsInStr(ex.Message, "invalid object name") Then
                             'table does not exist.. for whatever reason it might not exist (deleted table, non-default table not yet created, etc..)
                         End If
+                        ' The connection opened here is closed before the error goes to the caller.
+                        SC.Close()
                         Throw ex
                     End If
                 End Try
@@ -122,7 +124,7 @@ Partial Module SQL
     ''' Returns the first column, in table order, whose name contains ColumnName,
     ''' case-insensitively. For example, "ID" also matches "OrderID". Query is appended after the
     ''' table name. All rows are fetched just to read the columns. Returns Nothing when no name
-    ''' matches.
+    ''' matches or the query fails.
     ''' </summary>
     Friend Function SQLGetColumn(ByRef Connection As SqlConnection, ByVal TableName As String, ByVal ColumnName As String, Optional ByVal Query As String = "") As DataColumn
         If Query = "" Then
@@ -134,6 +136,7 @@ Partial Module SQL
                 DA.Fill(DS, TableName)
             Catch ex As SqlClient.SqlException
                 MsgBox(ex.Message)
+                Return Nothing
             End Try
 
             For Each DC In DS.Tables(TableName).Columns
@@ -151,6 +154,7 @@ Partial Module SQL
                 DA.Fill(DS, TableName)
             Catch ex As SqlClient.SqlException
                 MsgBox(ex.Message)
+                Return Nothing
             End Try
 
             For Each DC In DS.Tables(TableName).Columns

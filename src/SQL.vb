@@ -417,6 +417,8 @@ Partial Module SQL
                     End If
                 ElseIf IsInStr(ex.Message, "ConnectionString property") Then 'Need to cache the SQLConnection's ConnString when we create the connection.
                 Else
+                    ' The connection owned here is released before the error goes to the caller.
+                    SQLCon.Dispose()
                     Throw ex
                 End If
 
@@ -536,14 +538,15 @@ Partial Module SQL
                             Else
                                 'This code will run to prevent no table index exceptions in the event that this occurrence is normal
                                 Dim ShouldRecover As Boolean = False
-                                If ex.InnerException Is Nothing = False Then
-                                    If IsInStr(ex.InnerException.Message, "Cannot find table 0") Then
+                                If ex Is Nothing = False Then
+                                    If IsInStr(ex.Message, "Cannot find table 0") Then
                                         ShouldRecover = True
-                                        ' This sets a placeholder table named "Nothing". Success
-                                        ' stays False, so the query is retried, and a later
-                                        ' successful fill replaces the placeholder.
+                                        ' A query that returns no result set, such as an update,
+                                        ' gives this placeholder table named "Nothing", and the
+                                        ' loop ends without running it again.
                                         DT = New DataTable
                                         DT.TableName = "Nothing"
+                                        Success = True
                                     End If
                                 End If
                                 If ShouldRecover = False Then
