@@ -234,8 +234,9 @@ Public Class Form1
             If boolDeleteDocumentsNoAttachment = True Then
                 ZeroFileSizeAttachmentWorker()
             End If
-        Catch ex As Exception When ExitThread = True
-            ' Cancel has closed the window, so the run ends at the first update that finds it gone.
+        Catch ex As Exception When ExitThread = True Or IsDisposed
+            ' Cancel, or the window's own close box, has closed the window, so the run ends at the
+            ' first update that finds it gone.
         Catch ex As Exception
             ' A failed query or folder listing ends the run: the user is told and the controls are
             ' enabled again.

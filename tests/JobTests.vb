@@ -148,17 +148,20 @@ Public Class JobTests
         Assert.False(File.Exists(Path.Combine(Desktop, TestDatabase & "_DeletedFiles.txt")))
         Assert.Empty(PromptsSeen())
 
-        ' A cancel during the rest after the log is written, with no check before the next update.
-        Reset()
-        Form = NewForm()
-        StartPasses(Form, True, False)
-        WaitFor(Function() Form.lblStatus.Text = "Writing Logs..." AndAlso Form.lblCount.Text = "1 of 1")
-        Click(Form.cmdCancel)
-        Thread.Sleep(1500)
+        ' Cancel, or the window's close box, during the rest after the log is written, with no
+        ' check before the next update.
+        For Each Closing As Action(Of Form1) In {Sub(f As Form1) Click(f.cmdCancel), Sub(f As Form1) f.Close()}
+            Reset()
+            Form = NewForm()
+            StartPasses(Form, True, False)
+            WaitFor(Function() Form.lblStatus.Text = "Writing Logs..." AndAlso Form.lblCount.Text = "1 of 1")
+            Closing(Form)
+            Thread.Sleep(1500)
 
-        Assert.True(Form.IsDisposed)
-        Assert.True(File.Exists(Path.Combine(Desktop, TestDatabase & "_DeletedFiles.txt")))
-        Assert.Empty(PromptsSeen())
+            Assert.True(Form.IsDisposed)
+            Assert.True(File.Exists(Path.Combine(Desktop, TestDatabase & "_DeletedFiles.txt")))
+            Assert.Empty(PromptsSeen())
+        Next
     End Sub
 
 End Class
