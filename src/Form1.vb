@@ -62,7 +62,7 @@ Public Class Form1
                 End If
                 MyRegistration1 = Nothing
 
-                ' The check is repeated on a new instance after the screen at 60. Only this second
+                ' The check is repeated on a new instance after the no-trial screen. Only this second
                 ' result decides whether the application exits.
                 Dim MyRegistration As New Registration("Software\Keystroke\" & strApplicationShortName, strApplicationName, "http://www.vendor.example/products", Registration.RegistryHive.CURRENT_USER, MyProduct)
 
@@ -85,8 +85,8 @@ Public Class Form1
         Dim verACTVersion As New Version(0, 0, 0, 0)
         Try
             Try
-                ' On 64-bit Windows a 32-bit install writes under Wow6432Node, so the key at 86 is
-                ' tried when this one fails.
+                ' On 64-bit Windows a 32-bit install writes under Wow6432Node, so the Wow6432Node key
+                ' is tried when this one fails.
                 verACTVersion = New Version(ReadRegStr(RegistryHive.LocalMachine, "Software\ACT\Act7Updater", "LastAppliedUpdateVersion"))
             Catch ex As Exception
                 verACTVersion = New Version(ReadRegStr(RegistryHive.LocalMachine, "Software\Wow6432Node\ACT\ACT7Updater", "LastAppliedUpdateVersion"))
@@ -261,7 +261,7 @@ Public Class Form1
         Dim AttachmentFiles As String() = Nothing
 
         ' This returns full paths for every file under the root and all subfolders. The prefix is
-        ' stripped again at 252.
+        ' stripped again when each file is matched.
         AttachmentFiles = IO.Directory.GetFiles(SafePath(strAttachmentsPath & "\"), "*.*", IO.SearchOption.AllDirectories)
 
         UpdateStatus("Loading Attachment Files...", 1, 1)
@@ -270,7 +270,7 @@ Public Class Form1
         If ExitThread = True Then Exit Sub
 
         UpdateStatus("Loading Attachments Table...", 0, 1)
-        ' The whole table is loaded once, so each per-file lookup at 252 runs in memory instead of
+        ' The whole table is loaded once, so each per-file lookup below runs in memory instead of
         ' querying the server.
         Dim AttachmentTable As DataTable = SQL.SqlGetDataTable(MyConn, "SELECT * FROM TBL_ATTACHMENT")
         UpdateStatus("Loading Attachments Table...", 1, 1)
@@ -383,7 +383,7 @@ Public Class Form1
     End Sub
 
     Private Sub ZeroFileSizeAttachmentWorker()
-        ' The button reads Cancel while the pass runs and is set to Close at 463 when it finishes.
+        ' The button reads Cancel while the pass runs and is set to Close when it finishes.
         SetControlText(cmdCancel, "&Cancel")
         ' Both builders are replaced so the second pass writes only its own entries. The first
         ' pass has already written its log files by this point.
@@ -412,7 +412,7 @@ Public Class Form1
             UpdateStatus("Loading File Information...", i + 1, AttachmentFiles.Length)
 
             Dim Path As String = AttachmentFiles(i)
-            ' Names are upper-cased so the filter at 383 matches regardless of case.
+            ' Names are upper-cased so the file-name filter below matches regardless of case.
             Dim strFileName As String = System.IO.Path.GetFileName(AttachmentFiles(i)).ToUpper
             Dim lngFileSize As Long = New System.IO.FileInfo(AttachmentFiles(i)).Length
 
@@ -446,11 +446,11 @@ Public Class Form1
         For i As Integer = 0 To (AttachmentTable.Rows.Count - 1)
             If ExitThread = True Then Exit Sub
 
-            ' This matches by file name alone, upper-cased on both sides (see 353). A FILENAME
+            ' This matches by file name alone, upper-cased on both sides. A FILENAME
             ' stored as a path relative to the root ("Sub\Contract.pdf") is cut to its file name
             ' first. A file with the same name in any subfolder counts as present, and case
             ' differences never cause a miss.
-            Dim filesDR() As DataRow = FileTable.Select("FileName = '" & IO.Path.GetFileName(AttachmentTable.Rows(i)("FILENAME").Replace("\", IO.Path.DirectorySeparatorChar)).Replace("'", "''").toupper & "'")
+            Dim filesDR() As DataRow = FileTable.Select("FileName = '" & IO.Path.GetFileName(AttachmentTable.Rows(i)("FILENAME").Replace("\", IO.Path.DirectorySeparatorChar)).Replace("'", "''").ToUpper & "'")
 
             Dim boolDocumentExists As Boolean = False
             If filesDR IsNot Nothing AndAlso filesDR.Length > 0 Then boolDocumentExists = True
@@ -496,7 +496,7 @@ Public Class Form1
         EnableDisableControl(chkDeleteDocumentsNoAttachment, True)
         EnableDisableControl(chkDeleteOrphanedAttachments, True)
 
-        ' strOrphanedAttachmentsLogPath is cleared at 174, so it is non-empty only if the orphan
+        ' strOrphanedAttachmentsLogPath is cleared in cmdOK_Click, so it is non-empty only if the orphan
         ' pass ran this time. The first branch covers both passes with errors, the second covers
         ' both passes without errors, and the Else covers this pass alone.
         If strOrphanedAttachmentsLogPath.Trim.Length > 0 And strZeroKBDocumentsLogPath.Trim.Length > 0 And (strOrphanedAttachmentsErrorLogPath.Trim.Length > 0 Or strZeroKBDocumentsErrorLogPath.Trim.Length > 0) Then
@@ -561,8 +561,8 @@ Public Class Form1
     End Sub
 
     Private Sub AddLog(ByVal Entry As String)
-        ' The lock object is separate from the builder, so replacing sbChangeLog at 171 or 328
-        ' does not change which lock guards it.
+        ' The lock object is separate from the builder, so replacing sbChangeLog in cmdOK_Click or
+        ' ZeroFileSizeAttachmentWorker does not change which lock guards it.
         SyncLock objChangeLogLock
             ' Each entry is the time of day to the millisecond, a tab, then the text, for example
             ' "14:03:07.125<Tab>file Deleted Successfully".
