@@ -325,20 +325,20 @@ Partial Module SQL
         ' composite key the caller sees every column name.
         Dim DA2 As New SqlDataAdapter("EXEC sp_pkeys '" & TableName.Replace("'", "''") & "'", Connection)
         Dim DS2 As New DataSet
-        Dim Drive As String() = New String() {}
+        Dim KeyColumns As String() = New String() {}
 
         Try
             DA2.Fill(DS2)
 
-            ReDim Drive(DS2.Tables(0).Rows.Count - 1)
+            ReDim KeyColumns(DS2.Tables(0).Rows.Count - 1)
             With DS2.Tables(0)
                 For Column As Integer = 0 To .Rows.Count - 1
-                    Drive(Column) = .Rows(Column).Item("COLUMN_NAME")
+                    KeyColumns(Column) = .Rows(Column).Item("COLUMN_NAME")
                 Next
             End With
 
             'use every result, or nothing when the table has no key..
-            If Drive.Length > 0 Then Return Drive
+            If KeyColumns.Length > 0 Then Return KeyColumns
         Catch ex As SqlClient.SqlException
             MsgBox(ex.Message)
         End Try
@@ -623,68 +623,67 @@ Partial Module SQL
     ''' table, trigger tables, UDFs, then views. All are in the dbo schema, and duplicates are kept.
     ''' </summary>
     Friend Function SQLGetEncryptedObjectList(ByRef MyConn As SqlConnection) As String()
-        Dim Drive As New ArrayList
+        Dim ObjectNames As New ArrayList
         Dim Counter As Integer = 0 'no. of records returned
         Dim Counter2 As Integer = 0 'current record
-        Dim Temp2 As List(Of EncryptedObject) = Nothing
-        Dim Temp2b As List(Of RootObject) = Nothing
-        Dim TempTables As String() = SQLGetTables(MyConn)
+        Dim EncryptedObjects As List(Of EncryptedObject) = Nothing
+        Dim TriggerTables As List(Of RootObject) = Nothing
+        Dim Tables As String() = SQLGetTables(MyConn)
 
         ' Set before any GetEncrypted call.
         DBConnection = MyConn
 
         'Select all encrypted SPROCs
-        Temp2 = GetEncryptedStoredProcedures(MyConn.Database, "dbo")
+        EncryptedObjects = GetEncryptedStoredProcedures(MyConn.Database, "dbo")
         'add stored procedures to the end of the current list
-        Counter = Temp2.Count - 1
+        Counter = EncryptedObjects.Count - 1
         For Counter2 = 0 To Counter
-            Drive.Add(Temp2(Counter2).ObjectName)
+            ObjectNames.Add(EncryptedObjects(Counter2).ObjectName)
         Next
 
         'Select all encrypted Triggers
         'Loop through each table in the database
-        For Counter = 0 To TempTables.Length - 1
+        For Counter = 0 To Tables.Length - 1
             ' One trigger query runs per base table returned by SQLGetTables.
-            Temp2 = GetEncryptedTriggers(MyConn.Database, TempTables(Counter), "dbo")
-            Dim Temp2Count As Integer = Temp2.Count - 1
-            For Counter2 = 0 To Temp2Count
-                Drive.Add(Temp2(Counter2).ObjectName)
+            EncryptedObjects = GetEncryptedTriggers(MyConn.Database, Tables(Counter), "dbo")
+            For Counter2 = 0 To EncryptedObjects.Count - 1
+                ObjectNames.Add(EncryptedObjects(Counter2).ObjectName)
             Next
         Next
 
         'Select all encrypted trigger tables
-        Temp2b = GetEncryptedTriggerTables(MyConn.Database, "dbo")
+        TriggerTables = GetEncryptedTriggerTables(MyConn.Database, "dbo")
         'add to list
-        Counter = Temp2b.Count - 1
+        Counter = TriggerTables.Count - 1
         For Counter2 = 0 To Counter
-            Drive.Add(Temp2b(Counter2).ObjectName)
+            ObjectNames.Add(TriggerTables(Counter2).ObjectName)
         Next
 
         'Select all encrypted UDFs
-        Temp2 = GetEncryptedUDFs(MyConn.Database, "dbo")
+        EncryptedObjects = GetEncryptedUDFs(MyConn.Database, "dbo")
         'add to list
-        Counter = Temp2.Count - 1
+        Counter = EncryptedObjects.Count - 1
         For Counter2 = 0 To Counter
-            Drive.Add(Temp2(Counter2).ObjectName)
+            ObjectNames.Add(EncryptedObjects(Counter2).ObjectName)
         Next
 
         'select all encrypted views
-        Temp2 = GetEncryptedViews(MyConn.Database, "dbo")
+        EncryptedObjects = GetEncryptedViews(MyConn.Database, "dbo")
         'add to list
-        Counter = Temp2.Count - 1
+        Counter = EncryptedObjects.Count - 1
         For Counter2 = 0 To Counter
-            Drive.Add(Temp2(Counter2).ObjectName)
+            ObjectNames.Add(EncryptedObjects(Counter2).ObjectName)
         Next
 
 
         ' When nothing was found the upper bound is -1, so the result is an empty array.
-        Dim TempString(Drive.Count - 1) As String
+        Dim Output(ObjectNames.Count - 1) As String
 
-        For Counter = 0 To Drive.Count - 1
-            TempString(Counter) = Drive(Counter)
+        For Counter = 0 To ObjectNames.Count - 1
+            Output(Counter) = ObjectNames(Counter)
         Next
 
-        Return TempString
+        Return Output
     End Function
 #End Region
 

@@ -494,7 +494,6 @@ Partial Module SQL
                         TempDataset = New DataSet("Data")
                         SqlDatAdapt.Fill(TempDataset)
                         DT = TempDataset.Tables(0)
-                        DT.TableName = TempDataset.Tables(0).TableName
                         Try
                             SqlCom.Dispose()
                             SqlCom = Nothing
@@ -650,7 +649,6 @@ Partial Module SQL
                         TempDataset = New DataSet("Data")
                         SqlDatAdapt.Fill(TempDataset)
                         DT = TempDataset.Tables(0)
-                        DT.TableName = TempDataset.Tables(0).TableName
                         Try
                             SqlCom.Dispose()
                             SqlCom = Nothing
