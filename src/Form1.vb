@@ -19,9 +19,9 @@ Public Class Form1
     Dim objErrorLogLock As New Object
     Dim ExitThread As Boolean = False
     Dim strOrphanedAttachmentsLogPath As String = ""
-    Dim strZeroKBDocumentsLogPath As String = ""
+    Dim strDocumentsNoAttachmentLogPath As String = ""
     Dim strOrphanedAttachmentsErrorLogPath As String = ""
-    Dim strZeroKBDocumentsErrorLogPath As String = ""
+    Dim strDocumentsNoAttachmentErrorLogPath As String = ""
     Dim boolSerial As Boolean = True
     Dim boolACCAdminPack As Boolean = False
     Dim MaxVersion As Integer = 99
@@ -190,9 +190,9 @@ Public Class Form1
 
         ' These are reset so the final prompt opens only logs written by this run.
         strOrphanedAttachmentsLogPath = ""
-        strZeroKBDocumentsLogPath = ""
+        strDocumentsNoAttachmentLogPath = ""
         strOrphanedAttachmentsErrorLogPath = ""
-        strZeroKBDocumentsErrorLogPath = ""
+        strDocumentsNoAttachmentErrorLogPath = ""
 
         txtServer.Enabled = False
         cmdConnect.Enabled = False
@@ -232,7 +232,7 @@ Public Class Form1
             End If
 
             If boolDeleteDocumentsNoAttachment = True Then
-                ZeroFileSizeAttachmentWorker()
+                DocumentsNoAttachmentWorker()
             End If
         Catch ex As Exception When ExitThread = True Or IsDisposed
             ' Cancel, or the window's own close box, has closed the window, so the run ends at the
@@ -356,7 +356,7 @@ Public Class Form1
         UpdateStatus("Writing Logs...", 1, 1)
         System.Threading.Thread.Sleep(500)
 
-        ' When both options are checked, ZeroFileSizeAttachmentWorker runs next and does the
+        ' When both options are checked, DocumentsNoAttachmentWorker runs next and does the
         ' control reset and log prompt. This block runs only when this pass is the last one.
         If boolDeleteDocumentsNoAttachment = False Then
             EnableDisableControl(cmdOK, True)
@@ -382,7 +382,7 @@ Public Class Form1
         End If
     End Sub
 
-    Private Sub ZeroFileSizeAttachmentWorker()
+    Private Sub DocumentsNoAttachmentWorker()
         ' The button reads Cancel while the pass runs and is set to Close when it finishes.
         SetControlText(cmdCancel, "&Cancel")
         ' Both builders are replaced so the second pass writes only its own entries. The first
@@ -481,10 +481,10 @@ Public Class Form1
 
         IO.Directory.CreateDirectory(IO.Path.GetDirectoryName(strChangeLogPath))
         IO.File.WriteAllText(strChangeLogPath, sbChangeLog.ToString)
-        strZeroKBDocumentsLogPath = strChangeLogPath
+        strDocumentsNoAttachmentLogPath = strChangeLogPath
         If sbErrorLog.Length > 0 Then
             IO.File.WriteAllText(strErrorLogPath, sbErrorLog.ToString)
-            strZeroKBDocumentsErrorLogPath = strErrorLogPath
+            strDocumentsNoAttachmentErrorLogPath = strErrorLogPath
         End If
         UpdateStatus("Writing Logs...", 1, 1)
         System.Threading.Thread.Sleep(500)
@@ -499,38 +499,38 @@ Public Class Form1
         ' strOrphanedAttachmentsLogPath is cleared in cmdOK_Click, so it is non-empty only if the orphan
         ' pass ran this time. The first branch covers both passes with errors, the second covers
         ' both passes without errors, and the Else covers this pass alone.
-        If strOrphanedAttachmentsLogPath.Trim.Length > 0 And strZeroKBDocumentsLogPath.Trim.Length > 0 And (strOrphanedAttachmentsErrorLogPath.Trim.Length > 0 Or strZeroKBDocumentsErrorLogPath.Trim.Length > 0) Then
+        If strOrphanedAttachmentsLogPath.Trim.Length > 0 And strDocumentsNoAttachmentLogPath.Trim.Length > 0 And (strOrphanedAttachmentsErrorLogPath.Trim.Length > 0 Or strDocumentsNoAttachmentErrorLogPath.Trim.Length > 0) Then
             If MsgBox("The log files have been written to the desktop.  Some errors were encountered during processing.  Would you like to view the logs now?", MsgBoxStyle.YesNo, "View Log Files?") = MsgBoxResult.Yes Then
                 If strOrphanedAttachmentsLogPath.Trim.Length > 0 Then OpenLog(strOrphanedAttachmentsLogPath)
-                If strZeroKBDocumentsLogPath.Trim.Length > 0 Then OpenLog(strZeroKBDocumentsLogPath)
+                If strDocumentsNoAttachmentLogPath.Trim.Length > 0 Then OpenLog(strDocumentsNoAttachmentLogPath)
 
                 If strOrphanedAttachmentsErrorLogPath.Trim.Length > 0 Then OpenLog(strOrphanedAttachmentsErrorLogPath)
-                If strZeroKBDocumentsErrorLogPath.Trim.Length > 0 Then OpenLog(strZeroKBDocumentsErrorLogPath)
+                If strDocumentsNoAttachmentErrorLogPath.Trim.Length > 0 Then OpenLog(strDocumentsNoAttachmentErrorLogPath)
             End If
-        ElseIf strOrphanedAttachmentsLogPath.Trim.Length > 0 And strZeroKBDocumentsLogPath.Trim.Length > 0 And (strOrphanedAttachmentsErrorLogPath.Trim.Length = 0 And strZeroKBDocumentsErrorLogPath.Trim.Length = 0) Then
+        ElseIf strOrphanedAttachmentsLogPath.Trim.Length > 0 And strDocumentsNoAttachmentLogPath.Trim.Length > 0 And (strOrphanedAttachmentsErrorLogPath.Trim.Length = 0 And strDocumentsNoAttachmentErrorLogPath.Trim.Length = 0) Then
             If MsgBox("The log files have been written to the desktop.  Would you like to view the logs now?", MsgBoxStyle.YesNo, "View Log Files?") = MsgBoxResult.Yes Then
                 If strOrphanedAttachmentsLogPath.Trim.Length > 0 Then OpenLog(strOrphanedAttachmentsLogPath)
-                If strZeroKBDocumentsLogPath.Trim.Length > 0 Then OpenLog(strZeroKBDocumentsLogPath)
+                If strDocumentsNoAttachmentLogPath.Trim.Length > 0 Then OpenLog(strDocumentsNoAttachmentLogPath)
 
                 If strOrphanedAttachmentsErrorLogPath.Trim.Length > 0 Then OpenLog(strOrphanedAttachmentsErrorLogPath)
-                If strZeroKBDocumentsErrorLogPath.Trim.Length > 0 Then OpenLog(strZeroKBDocumentsErrorLogPath)
+                If strDocumentsNoAttachmentErrorLogPath.Trim.Length > 0 Then OpenLog(strDocumentsNoAttachmentErrorLogPath)
             End If
         Else
-            If strZeroKBDocumentsErrorLogPath.Trim.Length > 0 Then
+            If strDocumentsNoAttachmentErrorLogPath.Trim.Length > 0 Then
                 If MsgBox("The log files have been written to the desktop.  Some errors were encountered during processing.  Would you like to view the logs now?", MsgBoxStyle.YesNo, "View Log Files?") = MsgBoxResult.Yes Then
                     If strOrphanedAttachmentsLogPath.Trim.Length > 0 Then OpenLog(strOrphanedAttachmentsLogPath)
-                    If strZeroKBDocumentsLogPath.Trim.Length > 0 Then OpenLog(strZeroKBDocumentsLogPath)
+                    If strDocumentsNoAttachmentLogPath.Trim.Length > 0 Then OpenLog(strDocumentsNoAttachmentLogPath)
 
                     If strOrphanedAttachmentsErrorLogPath.Trim.Length > 0 Then OpenLog(strOrphanedAttachmentsErrorLogPath)
-                    If strZeroKBDocumentsErrorLogPath.Trim.Length > 0 Then OpenLog(strZeroKBDocumentsErrorLogPath)
+                    If strDocumentsNoAttachmentErrorLogPath.Trim.Length > 0 Then OpenLog(strDocumentsNoAttachmentErrorLogPath)
                 End If
             Else
                 If MsgBox("The log file has been written to the desktop.  Would you like to view the logs now?", MsgBoxStyle.YesNo, "View Log File?") = MsgBoxResult.Yes Then
                     If strOrphanedAttachmentsLogPath.Trim.Length > 0 Then OpenLog(strOrphanedAttachmentsLogPath)
-                    If strZeroKBDocumentsLogPath.Trim.Length > 0 Then OpenLog(strZeroKBDocumentsLogPath)
+                    If strDocumentsNoAttachmentLogPath.Trim.Length > 0 Then OpenLog(strDocumentsNoAttachmentLogPath)
 
                     If strOrphanedAttachmentsErrorLogPath.Trim.Length > 0 Then OpenLog(strOrphanedAttachmentsErrorLogPath)
-                    If strZeroKBDocumentsErrorLogPath.Trim.Length > 0 Then OpenLog(strZeroKBDocumentsErrorLogPath)
+                    If strDocumentsNoAttachmentErrorLogPath.Trim.Length > 0 Then OpenLog(strDocumentsNoAttachmentErrorLogPath)
                 End If
             End If
         End If
@@ -562,7 +562,7 @@ Public Class Form1
 
     Private Sub AddLog(ByVal Entry As String)
         ' The lock object is separate from the builder, so replacing sbChangeLog in cmdOK_Click or
-        ' ZeroFileSizeAttachmentWorker does not change which lock guards it.
+        ' DocumentsNoAttachmentWorker does not change which lock guards it.
         SyncLock objChangeLogLock
             ' Each entry is the time of day to the millisecond, a tab, then the text, for example
             ' "14:03:07.125<Tab>file Deleted Successfully".
